@@ -273,7 +273,8 @@ Imports Microsoft.Win32
                     If (cvAdapterType = 203) OrElse (cvAdapterType = 204) Then
                         ' With monitoring on, the cached state set by OnResponseFrame is returned
                         ' as is. With it off, /N is sent and the loop gives up after 100 passes of
-                        ' a 1 ms sleep. Unknown is returned if no reply has set the state by then.
+                        ' a 1 ms sleep, taken outside the lock so that OnResponseFrame can store
+                        ' the reply. Unknown is returned if no reply has set the state by then.
                         If cvIntMonitorEnabled = False Then
                             cvIntInputState = IntSignalValue.Unknown
                             WriteCmd("/N", False)
@@ -281,7 +282,9 @@ Imports Microsoft.Win32
                             Dim idx As UInt16
                             While (cvIntInputState = IntSignalValue.Unknown) AndAlso (idx < 100)
                                 idx = idx + 1US
+                                Threading.Monitor.Exit(cvSerialPort)        ' Release thread synchronization lock...
                                 Threading.Thread.Sleep(1)
+                                Threading.Monitor.Enter(cvSerialPort)       ' Gain thread synchronization lock...
                             End While
 
                             If (cvDebugMode = DebugModeValue.Command_Response_Threads) Then Console.WriteLine("[T#{0}] CLASS:/INT Signal Status Response Time " & idx.ToString & " msec.", Threading.Thread.CurrentThread.ManagedThreadId)
