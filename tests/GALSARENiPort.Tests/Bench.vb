@@ -62,12 +62,18 @@ Public Class Bench(Of T As {iPortAI, New})
         End SyncLock
     End Function
 
-    ' The commands the stand-in received, once it has read the last one expected (five seconds at most).
-    Public Function Sent(Optional last As String = Nothing) As String()
+    ' Waits up to five seconds for the condition to hold, and returns whether it does.
+    Public Function Until(condition As Func(Of Boolean)) As Boolean
         Dim deadline As Date = Date.UtcNow.AddSeconds(5)
-        While last IsNot Nothing AndAlso Not Adapter.Commands.Contains(last) AndAlso Date.UtcNow < deadline
+        While Not condition() AndAlso Date.UtcNow < deadline
             Thread.Sleep(5)
         End While
+        Return condition()
+    End Function
+
+    ' The commands the stand-in received, once it has read the last one expected.
+    Public Function Sent(Optional last As String = Nothing) As String()
+        Until(Function() last Is Nothing OrElse Adapter.Commands.Contains(last))
         Return Adapter.Commands.Where(Function(c) c <> "").ToArray()
     End Function
 
@@ -78,10 +84,7 @@ Public Class Bench(Of T As {iPortAI, New})
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Port.IsOpen Then
-            Dim deadline As Date = Date.UtcNow.AddSeconds(5)
-            While Port.IsBusy AndAlso Date.UtcNow < deadline
-                Thread.Sleep(5)
-            End While
+            Until(Function() Not Port.IsBusy)
             Port.Close(99, 2000)
             WaitFor("CloseComplete")
         End If

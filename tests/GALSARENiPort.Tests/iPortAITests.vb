@@ -38,7 +38,8 @@ Public Class iPortAITests
             Assert.Equal(Codes.CloseComplete, bench.WaitFor("CloseComplete"))
             Assert.Equal("/C", bench.Sent().Last())
             Assert.False(bench.Port.IsOpen)
-            Assert.Equal("Unknown", bench.Port.PortName)
+            ' PortName turns "Unknown" once the CloseComplete handlers have run.
+            Assert.True(bench.Until(Function() bench.Port.PortName = "Unknown"))
             Assert.Throws(Of InvalidOperationException)(Sub() bench.Port.Close(3, 2000))
         End Using
     End Sub
