@@ -12,25 +12,25 @@ Module Program
     Sub Main(args As String())
         Dim portName As String = If(args.Length > 0, args(0), "COM1")
         Adapter.Open(1, portName, 2000)
-        Await("Open")
+        WaitFor("Open")
         Console.WriteLine("Opened adapter type " & Adapter.DeviceType & ", firmware " & Adapter.FirmwareVersion)
 
         Dim written() As Byte = {&H12, &H34, &H56}
         Adapter.MasterTx(2, &HA0S, written, written.Length, True, 2000)
-        Await("MasterTx")
+        WaitFor("MasterTx")
         Adapter.MasterRx(3, &HA0S, written.Length, True, 2000)
-        Await("MasterRx")
+        WaitFor("MasterRx")
 
         Dim read(written.Length - 1) As Byte
         Dim count As Long = Adapter.GetMasterRxData(read, read.Length)
         Console.WriteLine("Read back " & count & " bytes: " & BitConverter.ToString(read, 0, CInt(count)))
 
         Adapter.Close(4, 2000)
-        Await("Close")
+        WaitFor("Close")
         Console.WriteLine("Closed")
     End Sub
 
-    Private Sub Await(operation As String)
+    Private Sub WaitFor(operation As String)
         If Not Done.WaitOne(5000) Then Failure = "no answer"
         If Failure IsNot Nothing Then
             Console.Error.WriteLine(operation & " failed: " & Failure)

@@ -58,7 +58,7 @@ Public Class Adapter
     Private Sub ReadCommands()
         Try
             While port.IsOpen
-                Dim command As String = port.ReadLine().Trim(ControlChars.Lf)
+                Dim command As String = port.ReadLine()
                 SyncLock received
                     received.Add(command)
                 End SyncLock
