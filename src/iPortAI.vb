@@ -855,8 +855,7 @@ Imports System.Timers
                 Dim TermIdx As Integer
 
                 'Find Start Character after string scan.
-                Cntr = cvDataRxStr.IndexOf("i"c)
-                If (Cntr = -1) Then Cntr = cvDataRxStr.IndexOf("/"c)
+                Cntr = cvDataRxStr.IndexOfAny(New Char() {"i"c, "/"c})
                 If (Cntr = -1) Then cvDataRxStr = Nothing : Return
                 cvDataRxStr = cvDataRxStr.Substring(Cntr)
 
@@ -864,9 +863,9 @@ Imports System.Timers
                 TermIdx = cvDataRxStr.IndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf})
                 If (TermIdx = -1) Then Return
 
-                'Peek at next response term. 
+                'Peek at a prefix before this response's term. 
                 Cntr = cvDataRxStr.IndexOf("iPort/")
-                If Cntr > -1 Then
+                If Cntr > -1 AndAlso Cntr < TermIdx Then
 
                     cvDataRxStr = cvDataRxStr.Substring(Cntr + 5)
                     TermIdx = cvDataRxStr.IndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf})

@@ -93,6 +93,14 @@ Public Class iPortAITests
             Assert.Equal(Codes.GenCallRxComplete, bench.WaitFor("GRxComplete"))
             Assert.Equal(1, bench.Port.GetSlaveRxData(data, 4))
             Assert.Equal(&H5, data(0))
+            ' A lower-case i among the data, or a prefixed frame after a whole one, costs no frame.
+            bench.Adapter.Send("/SRC~02hi")
+            bench.WaitFor("SRxComplete", 2)
+            Assert.Equal(3, bench.Port.GetSlaveRxData(data, 4))
+            Assert.Equal({&H2, &H68, &H69, &H0}, data)
+            bench.Adapter.Send("/GRC~06" & vbCr & "iPort/SRC~07")
+            bench.WaitFor("GRxComplete", 2)
+            bench.WaitFor("SRxComplete", 3)
         End Using
     End Sub
 
