@@ -376,7 +376,7 @@ Imports Microsoft.Win32
             If (cvDebugMode = DebugModeValue.Command_Response_Threads) Then Console.WriteLine("[T#{0}] CLASS:Activating [" & adapterID.ToString & "] Enhanced Features.", Threading.Thread.CurrentThread.ManagedThreadId)
 
             ' Change the serial port baud rate from the adapters default, to the user selected or default iPort driver value.
-            Dim idx As UInt16
+            Dim idx As Integer
             ' Only a rate other than 19200 sends a /B command. At 19200, no baud command is sent
             ' and no wait takes place.
             If cvBaudRate <> BaudRateValue.B19200 Then

@@ -1607,7 +1607,7 @@ Imports System.Timers
         WriteCmd("//", False)
 
         'Spin Wait for Adapter Type.
-        Dim Idx As UInt16, CT As Short
+        Dim Idx As Integer, CT As Short
 
         While Idx < cvResponseTimer.Interval
             Try
@@ -1622,7 +1622,7 @@ Imports System.Timers
                 Monitor.Exit(cvSerialPort)
 
             End Try
-            Idx = CType(Idx + 1, UInt16)            'Milliseconds
+            Idx = Idx + 1                           'Milliseconds
             Thread.Sleep(1)                'Release Calling Thread for async I/O interop
         End While
 

@@ -19,6 +19,9 @@ Public Class Adapter
     ' Answered to /V.
     Public Property Version As String = "01.05"
 
+    ' False leaves /B0../B2 unanswered, as an adapter that keeps its baud rate does.
+    Public Property AnswersBaud As Boolean = True
+
     ' adapterType is 202, 203, 204 or 207; 0 makes a line on which nobody answers.
     Public Sub New(linkPath As String, adapterType As Integer, ParamArray slaveAddresses() As Integer)
         Me.linkPath = linkPath
@@ -77,7 +80,7 @@ Public Class Adapter
         If body.StartsWith("/T") Then Return MasterWrite(body.Substring(2))
         If body.StartsWith("/R") Then Return MasterRead(Integer.Parse(body.Substring(2)))
         If body.StartsWith("/S") Then Return "/STC"
-        If body.StartsWith("/B") Then Return "/BC" & body.Substring(2)
+        If body.StartsWith("/B") Then Return If(AnswersBaud, "/BC" & body.Substring(2), Nothing)
         Select Case body
             Case "/O" : Return "/OCC"
             Case "/C" : Return "/CCC"

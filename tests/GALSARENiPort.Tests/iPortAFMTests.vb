@@ -26,6 +26,13 @@ Public Class iPortAFMTests
             Assert.Equal({"//", "/I6E", "/G0", "/B1", "/K2", "/U10000", "/V", "/O"}, bench.Sent())
             Assert.Equal(207S, bench.Port.DeviceType)
         End Using
+        ' An unanswered /B waits out a time-out longer than 65535 ms, then goes on with the setup.
+        Using bench As New Bench(Of i2cStick)(207)
+            bench.Adapter.AnswersBaud = False
+            bench.Port.Open(1, bench.PortName, iPortAFM.BaudRateValue.B57600, 65600)
+            Assert.True(Threading.SpinWait.SpinUntil(Function() bench.Count("OpenComplete") = 1, 120000))
+            Assert.Equal({"//", "/I6E", "/G0", "/B1", "/K2", "/U10000", "/V", "/O"}, bench.Sent())
+        End Using
     End Sub
 
     <Fact>
