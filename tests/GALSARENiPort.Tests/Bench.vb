@@ -43,9 +43,9 @@ Public Class Bench(Of T As {iPortAI, New})
         End SyncLock
     End Sub
 
-    ' Waits up to five seconds for the event's given occurrence and returns its code.
-    Public Function WaitFor(name As String, Optional occurrence As Integer = 1) As Object
-        Dim deadline As Date = Date.UtcNow.AddSeconds(5)
+    ' Waits up to five seconds, or the seconds given, for the event's given occurrence and returns its code.
+    Public Function WaitFor(name As String, Optional occurrence As Integer = 1, Optional seconds As Integer = 5) As Object
+        Dim deadline As Date = Date.UtcNow.AddSeconds(seconds)
         SyncLock raised
             Do
                 Dim found = raised.Where(Function(e) e.Key = name).ToList()

@@ -30,7 +30,7 @@ Public Class iPortAFMTests
         Using bench As New Bench(Of i2cStick)(207)
             bench.Adapter.AnswersBaud = False
             bench.Port.Open(1, bench.PortName, iPortAFM.BaudRateValue.B57600, 65600)
-            Assert.True(Threading.SpinWait.SpinUntil(Function() bench.Count("OpenComplete") = 1, 120000))
+            bench.WaitFor("OpenComplete", 1, 120)
             Assert.Equal({"//", "/I6E", "/G0", "/B1", "/K2", "/U10000", "/V", "/O"}, bench.Sent())
         End Using
     End Sub
