@@ -341,7 +341,7 @@ Imports Microsoft.Win32
         cvIntMonitorEnabled = False
         cvIntInputState = IntSignalValue.Unknown
         cvIntOutputState = IntSignalValue.Release
-        cvI2CTimeOut = CUShort(10000)           'msec, valid range (0...32767)
+        cvI2CTimeOut = 10000           'msec, valid range (0...32767)
 
         cvBaudChangeComplete = False
     End Sub
@@ -392,7 +392,7 @@ Imports Microsoft.Win32
                     WriteCmd("/B2", False)
                 End If
 
-                idx = 0US
+                idx = 0
                 ' Waits about one millisecond per pass, for up to cvResponseTimer.Interval passes;
                 ' a TimeOut of 2000 allows roughly 2 seconds. The lock is taken and released on
                 ' each pass, before the Sleep, so OnResponseFrame can set cvBaudChangeComplete in
@@ -407,7 +407,7 @@ Imports Microsoft.Win32
                     Finally
                         Threading.Monitor.Exit(cvSerialPort)    ' Release thread synchronization lock...
                     End Try
-                    idx = idx + 1US
+                    idx = idx + 1
                     Threading.Thread.Sleep(1)
                 End While
                 If (cvDebugMode = DebugModeValue.Command_Response_Threads) Then Console.WriteLine("[T#{0}] CLASS:Baud Rate Change Response Time " & idx.ToString & " msec.", Threading.Thread.CurrentThread.ManagedThreadId)
@@ -469,7 +469,7 @@ Imports Microsoft.Win32
                 cvIntMonitorEnabled = False
                 WriteCmd("/N", False)
 
-                idx = 0US
+                idx = 0
                 While idx < cvResponseTimer.Interval
                     Try
                         Threading.Monitor.Enter(cvSerialPort)   ' Gain thread synchronization lock...
@@ -477,7 +477,7 @@ Imports Microsoft.Win32
                     Finally
                         Threading.Monitor.Exit(cvSerialPort)    ' Release thread synchronization lock...
                     End Try
-                    idx = idx + 1US
+                    idx = idx + 1
                     Threading.Thread.Sleep(1)
                 End While
                 ' Restored whether or not a reply arrived. The adapter is told the monitoring
