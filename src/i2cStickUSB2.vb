@@ -114,9 +114,8 @@ Public Class iPortLAN
     Protected Overrides Function OnResponseFrame(ByVal sender As Object) As Boolean
         ' The response is taken before the base call, so the test below uses the value as it
         ' stood on entry.
-        Dim strResponse As Object = cvResponseStr
-        Dim RetVal As Boolean = MyBase.OnResponseFrame(sender)
-        If (RetVal = False) Then
+        Dim strResponse As String = cvResponseStr
+        If (MyBase.OnResponseFrame(sender) = False) Then
             Return False
         End If
         ' When "/CCC" arrives before the open completes, the cached number is cleared. The
@@ -222,9 +221,8 @@ Public Class iPortUSB2
     Protected Overrides Function OnResponseFrame(ByVal sender As Object) As Boolean
         ' The response is taken before the base call, so the test below uses the value as it
         ' stood on entry.
-        Dim strResponse As Object = cvResponseStr
-        Dim RetVal As Boolean = MyBase.OnResponseFrame(sender)
-        If (RetVal = False) Then
+        Dim strResponse As String = cvResponseStr
+        If (MyBase.OnResponseFrame(sender) = False) Then
             Return False
         End If
         ' A "/CCC" before the open completes clears the number, so the search runs again after
@@ -325,9 +323,8 @@ Public Class i2cStick2
     Protected Overrides Function OnResponseFrame(ByVal sender As Object) As Boolean
         ' The response is taken before the base call, so the test below uses the value as it
         ' stood on entry.
-        Dim strResponse As Object = cvResponseStr
-        Dim RetVal As Boolean = MyBase.OnResponseFrame(sender)
-        If (RetVal = False) Then
+        Dim strResponse As String = cvResponseStr
+        If (MyBase.OnResponseFrame(sender) = False) Then
             Return False
         End If
         ' Clearing to "Unknown" makes the first read after the open completes search the

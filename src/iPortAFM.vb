@@ -531,7 +531,6 @@ Imports Microsoft.Win32
         ' The base class sees every frame first. When it returns True, nothing here runs and True
         ' is passed on.
         If MyBase.OnResponseFrame(sender) = False Then
-            Dim objectOwner As Object = sender
             Select Case cvResponseCode
                 ' Response code = /INT (signal) is 'asserted'.
                 Case &H2F4E5341&
@@ -618,7 +617,6 @@ Imports Microsoft.Win32
                 Case Else   ' response not handled, AFM must handle this unhandled response...
                     Return False
             End Select
-            objectOwner = Nothing
         End If
         Return True
     End Function
@@ -730,14 +728,13 @@ End Class
     Protected Overrides Function OnResponseFrame(ByVal sender As Object) As Boolean
 
         ' Copied before the base handler runs, so the check below uses the frame as received.
-        Dim serialBuffer As Object = cvResponseStr
-        Dim objectOwner As Object = sender
+        Dim strResponse As String = cvResponseStr
 
         ' Call the base (parent) class response frame handler to complete standard command processing logic.
         If MyBase.OnResponseFrame(sender) = False Then Return False
 
         ' Response = /CCC while not connected; forget the cached serial number.
-        If (serialBuffer = "/CCC") AndAlso cvOpenConnectionComplete = False Then cvSerialNumber = "Unknown"
+        If (strResponse = "/CCC") AndAlso cvOpenConnectionComplete = False Then cvSerialNumber = "Unknown"
 
         Return True
     End Function
@@ -828,14 +825,13 @@ End Class
     ' USB-AFM Asynchronous Serial Port Response Receive Event Handler.
     Protected Overrides Function OnResponseFrame(ByVal sender As Object) As Boolean
 
-        Dim serialBuffer As Object = cvResponseStr
-        Dim objectOwner As Object = sender
+        Dim strResponse As String = cvResponseStr
 
         ' Call the base (parent) class response frame handler to complete standard command processing logic.
         If MyBase.OnResponseFrame(sender) = False Then Return False
 
         ' Response = /CCC while not connected; forget the cached serial number.
-        If (serialBuffer = "/CCC") AndAlso (cvOpenConnectionComplete = False) Then cvSerialNumber = "Unknown"
+        If (strResponse = "/CCC") AndAlso (cvOpenConnectionComplete = False) Then cvSerialNumber = "Unknown"
 
         Return True
     End Function
