@@ -118,7 +118,7 @@ Imports Microsoft.Win32
             Threading.Monitor.Enter(cvSerialPort)                   ' Gain thread synchronization lock...
 
             If cvDebugMode = DebugModeValue.Command_Response_Threads Then Console.WriteLine("[T#{0}] CLASS:[" & cvPortName & "]Close(" & CmdID.ToString & ").", Threading.Thread.CurrentThread.ManagedThreadId)
-            If cvSerialPort Is Nothing = True Then Throw New InvalidOperationException("Close failed, Serial Port does NOT exist.")
+            If cvSerialPort Is Nothing Then Throw New InvalidOperationException("Close failed, Serial Port does NOT exist.")
             If cvSerialPort.IsOpen = False Then Throw New InvalidOperationException("Close failed, Serial Port NOT Open.")
             ' Close throws rather than waiting when either cvOpInProgress or cvSlaveTxOIP is set.
             If cvOpInProgress = True Then Throw New InvalidOperationException("Close failed, Adapter Operation In Progress.")
@@ -666,30 +666,29 @@ End Class
                     ' then the plain path. The first PortName matching cvPortName, ignoring case,
                     ' wins.
                     Dim devices As RegistryKey = Registry.LocalMachine.OpenSubKey(regKey, False)
-                    If (devices Is Nothing = False) Then
+                    If devices IsNot Nothing Then
                         Try
                             ' Get the serial numbers for all open Adapters.
                             Dim id As String
-                            Dim values As String
+                            Dim registryPortName As String
                             Dim instance As Integer
-                            Dim serialNamberList() As String = devices.GetSubKeyNames
+                            Dim serialNumberList() As String = devices.GetSubKeyNames
 
                             'Scan the devices list for the one with a matching port name.
-                            For instance = 0 To serialNamberList.Length - 1
-                                id = serialNamberList(instance)
+                            For instance = 0 To serialNumberList.Length - 1
+                                id = serialNumberList(instance)
                                 regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0204&Mi_00\\" & id & "_00\\Device Parameters"
                                 Dim deviceKey As RegistryKey = Registry.LocalMachine.OpenSubKey(regKey, False)
-                                If deviceKey Is Nothing = False Then
+                                If deviceKey IsNot Nothing Then
                                     Try
                                         ' A missing or non-string PortName makes this throw. The
                                         ' Catch swallows it and the scan moves on to the next key.
-                                        values = CType(deviceKey.GetValue("PortName"), String)
-                                        If values.ToUpper = cvPortName.ToUpper Then
+                                        registryPortName = CType(deviceKey.GetValue("PortName"), String)
+                                        If registryPortName.ToUpper = cvPortName.ToUpper Then
                                             cvSerialNumber = id
                                             Exit For
                                         End If
                                     Catch
-                                        values = "FAILED"
                                     Finally
                                         ' Runs on Exit For as well, so a matched key is still
                                         ' closed.
@@ -698,15 +697,14 @@ End Class
                                 End If
                                 regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0204\\" & id & "\\Device Parameters"
                                 deviceKey = Registry.LocalMachine.OpenSubKey(regKey, False)
-                                If deviceKey Is Nothing = False Then
+                                If deviceKey IsNot Nothing Then
                                     Try
-                                        values = CType(deviceKey.GetValue("PortName"), String)
-                                        If values.ToUpper = cvPortName.ToUpper Then
+                                        registryPortName = CType(deviceKey.GetValue("PortName"), String)
+                                        If registryPortName.ToUpper = cvPortName.ToUpper Then
                                             cvSerialNumber = id
                                             Exit For
                                         End If
                                     Catch
-                                        values = "FAILED"
                                     Finally
                                         deviceKey.Close()
                                     End Try
@@ -768,43 +766,41 @@ End Class
                     ' Obtain 16 character USB device serial number corresponding to this port name from the Windows Registry...
                     regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0207"
                     Dim devices As RegistryKey = Registry.LocalMachine.OpenSubKey(regKey, False)
-                    If (devices Is Nothing = False) Then
+                    If devices IsNot Nothing Then
                         Try
                             ' Get the serial numbers for all open Adapters.
                             Dim id As String
-                            Dim values As String
+                            Dim registryPortName As String
                             Dim instance As Integer
-                            Dim serialNamberList() As String = devices.GetSubKeyNames
+                            Dim serialNumberList() As String = devices.GetSubKeyNames
 
                             'Scan the devices list for the one with a matching port name.
-                            For instance = 0 To serialNamberList.Length - 1
-                                id = serialNamberList(instance)
+                            For instance = 0 To serialNumberList.Length - 1
+                                id = serialNumberList(instance)
                                 regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0207&Mi_00\\" & id & "_00\\Device Parameters"
                                 Dim deviceKey As RegistryKey = Registry.LocalMachine.OpenSubKey(regKey, False)
-                                If deviceKey Is Nothing = False Then
+                                If deviceKey IsNot Nothing Then
                                     Try
-                                        values = CType(deviceKey.GetValue("PortName"), String)
-                                        If values.ToUpper = cvPortName.ToUpper Then
+                                        registryPortName = CType(deviceKey.GetValue("PortName"), String)
+                                        If registryPortName.ToUpper = cvPortName.ToUpper Then
                                             cvSerialNumber = id
                                             Exit For
                                         End If
                                     Catch
-                                        values = "FAILED"
                                     Finally
                                         deviceKey.Close()
                                     End Try
                                 End If
                                 regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0207\\" & id & "\\Device Parameters"
                                 deviceKey = Registry.LocalMachine.OpenSubKey(regKey, False)
-                                If deviceKey Is Nothing = False Then
+                                If deviceKey IsNot Nothing Then
                                     Try
-                                        values = CType(deviceKey.GetValue("PortName"), String)
-                                        If values.ToUpper = cvPortName.ToUpper Then
+                                        registryPortName = CType(deviceKey.GetValue("PortName"), String)
+                                        If registryPortName.ToUpper = cvPortName.ToUpper Then
                                             cvSerialNumber = id
                                             Exit For
                                         End If
                                     Catch
-                                        values = "FAILED"
                                     Finally
                                         deviceKey.Close()
                                     End Try
