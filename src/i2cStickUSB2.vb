@@ -29,7 +29,7 @@ Public Class iPortLAN
                 If (MyBase.SerialNumber = "Unknown" AndAlso cvOpenConnectionComplete = True) Then
                     'Open Registry - Local Machine
                     Dim rk As RegistryKey
-                    Dim sk1 As String = "SYSTEM\\CurrentControlSet\\Enum\\DGRPPORT"
+                    Dim sk1 As String = "SYSTEM\CurrentControlSet\Enum\DGRPPORT"
                     rk = Registry.LocalMachine.OpenSubKey(sk1, False)
                     If Not rk Is Nothing Then
                         Try
@@ -43,14 +43,14 @@ Public Class iPortLAN
                                 'Read Entry - FriendlyName
                                 Dim strSerialNumber As String
                                 Dim strSKN As String = SKN(b)
-                                sk1 = "SYSTEM\\CurrentControlSet\\Enum\\DGRPPORT\\" + strSKN
+                                sk1 = "SYSTEM\CurrentControlSet\Enum\DGRPPORT\" + strSKN
                                 rk = Registry.LocalMachine.OpenSubKey(sk1, False)
                                 If Not rk Is Nothing Then
                                     Dim SKN2() As String = rk.GetSubKeyNames
                                     rk.Close()
                                     For c = 0 To SKN2.Length - 1
                                         Dim strSKN2 As String = SKN2(c)
-                                        sk1 = "SYSTEM\\CurrentControlSet\\Enum\\DGRPPORT\\" + strSKN + "\\" + strSKN2
+                                        sk1 = "SYSTEM\CurrentControlSet\Enum\DGRPPORT\" + strSKN + "\" + strSKN2
                                         rk = Registry.LocalMachine.OpenSubKey(sk1, False)
                                         If Not rk Is Nothing Then
                                             Try
@@ -70,7 +70,7 @@ Public Class iPortLAN
                                                     Dim start As Integer = sn.Length
                                                     strSerialNumber = strSerialNumber.Substring(start)
                                                 End If
-                                                sk1 = "SYSTEM\\CurrentControlSet\\Enum\\DGRPPORT\\" + strSKN + "\\" + strSKN2 + "\\Device Parameters"
+                                                sk1 = "SYSTEM\CurrentControlSet\Enum\DGRPPORT\" + strSKN + "\" + strSKN2 + "\Device Parameters"
                                                 rk = Registry.LocalMachine.OpenSubKey(sk1, False)
                                                 If Not rk Is Nothing Then
                                                     Dim strPortName As String = CStr(rk.GetValue("PortName"))
@@ -154,7 +154,7 @@ Public Class iPortUSB2
                 If (MyBase.SerialNumber = "Unknown" AndAlso cvOpenConnectionComplete = True) Then
                     'Open Registry - Local Machine
                     Dim rk As RegistryKey
-                    Dim sk1 As String = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0208"
+                    Dim sk1 As String = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0208"
                     rk = Registry.LocalMachine.OpenSubKey(sk1, False)
                     If Not rk Is Nothing Then
                         Try
@@ -167,7 +167,7 @@ Public Class iPortUSB2
                                 ' The interface path is built from the instance name with
                                 ' "_00" appended. For example, instance "ABC" is looked up as
                                 ' "ABC_00".
-                                sk1 = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0208&Mi_00\\" + strSKN + "_00\\Device Parameters"
+                                sk1 = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0208&Mi_00\" + strSKN + "_00\Device Parameters"
                                 Dim rk2 As RegistryKey
                                 rk2 = Registry.LocalMachine.OpenSubKey(sk1, False)
                                 If Not rk2 Is Nothing Then
@@ -189,7 +189,7 @@ Public Class iPortUSB2
                                 End If
                                 ' This runs only when the interface layout did not match,
                                 ' because Exit For above skips it.
-                                sk1 = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0208\\" + strSKN + "\\Device Parameters"
+                                sk1 = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0208\" + strSKN + "\Device Parameters"
                                 rk2 = Registry.LocalMachine.OpenSubKey(sk1, False)
                                 If Not rk2 Is Nothing Then
                                     Try
@@ -262,7 +262,7 @@ Public Class i2cStick2
                 If (MyBase.SerialNumber = "Unknown" AndAlso cvOpenConnectionComplete = True) Then
                     'Open Registry - Local Machine
                     Dim rk As RegistryKey
-                    Dim sk1 As String = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0209"
+                    Dim sk1 As String = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0209"
                     rk = Registry.LocalMachine.OpenSubKey(sk1, False)
                     If Not rk Is Nothing Then
                         Try
@@ -272,7 +272,7 @@ Public Class i2cStick2
                                 Dim strSKN As String = SKN(a)
                                 ' The composite interface layout is tried first, with "_00"
                                 ' appended to the instance name.
-                                sk1 = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0209&Mi_00\\" + strSKN + "_00\\Device Parameters"
+                                sk1 = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0209&Mi_00\" + strSKN + "_00\Device Parameters"
                                 Dim rk2 As RegistryKey
                                 rk2 = Registry.LocalMachine.OpenSubKey(sk1, False)
                                 If Not rk2 Is Nothing Then
@@ -291,7 +291,7 @@ Public Class i2cStick2
                                 End If
                                 ' This plain device layout is reached only if the interface
                                 ' layout did not match.
-                                sk1 = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0209\\" + strSKN + "\\Device Parameters"
+                                sk1 = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0209\" + strSKN + "\Device Parameters"
                                 rk2 = Registry.LocalMachine.OpenSubKey(sk1, False)
                                 If Not rk2 Is Nothing Then
                                     Try

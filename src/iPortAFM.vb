@@ -660,7 +660,7 @@ End Class
                     Dim regKey As String
 
                     ' Obtain 16 character USB device serial number corresponding to this port name from the Windows Registry...
-                    regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0204"
+                    regKey = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0204"
                     ' Opened read-only. Each subkey name is a candidate serial number. Two key
                     ' layouts are tried per candidate, the &Mi_00 path with an "_00" suffix and
                     ' then the plain path. The first PortName matching cvPortName, ignoring case,
@@ -677,7 +677,7 @@ End Class
                             'Scan the devices list for the one with a matching port name.
                             For instance = 0 To serialNumberList.Length - 1
                                 id = serialNumberList(instance)
-                                regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0204&Mi_00\\" & id & "_00\\Device Parameters"
+                                regKey = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0204&Mi_00\" & id & "_00\Device Parameters"
                                 Dim deviceKey As RegistryKey = Registry.LocalMachine.OpenSubKey(regKey, False)
                                 If deviceKey IsNot Nothing Then
                                     Try
@@ -695,7 +695,7 @@ End Class
                                         deviceKey.Close()
                                     End Try
                                 End If
-                                regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0204\\" & id & "\\Device Parameters"
+                                regKey = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0204\" & id & "\Device Parameters"
                                 deviceKey = Registry.LocalMachine.OpenSubKey(regKey, False)
                                 If deviceKey IsNot Nothing Then
                                     Try
@@ -764,7 +764,7 @@ End Class
                     Dim regKey As String
 
                     ' Obtain 16 character USB device serial number corresponding to this port name from the Windows Registry...
-                    regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0207"
+                    regKey = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0207"
                     Dim devices As RegistryKey = Registry.LocalMachine.OpenSubKey(regKey, False)
                     If devices IsNot Nothing Then
                         Try
@@ -777,7 +777,7 @@ End Class
                             'Scan the devices list for the one with a matching port name.
                             For instance = 0 To serialNumberList.Length - 1
                                 id = serialNumberList(instance)
-                                regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0207&Mi_00\\" & id & "_00\\Device Parameters"
+                                regKey = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0207&Mi_00\" & id & "_00\Device Parameters"
                                 Dim deviceKey As RegistryKey = Registry.LocalMachine.OpenSubKey(regKey, False)
                                 If deviceKey IsNot Nothing Then
                                     Try
@@ -791,7 +791,7 @@ End Class
                                         deviceKey.Close()
                                     End Try
                                 End If
-                                regKey = "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0e34&Pid_0207\\" & id & "\\Device Parameters"
+                                regKey = "SYSTEM\CurrentControlSet\Enum\USB\Vid_0e34&Pid_0207\" & id & "\Device Parameters"
                                 deviceKey = Registry.LocalMachine.OpenSubKey(regKey, False)
                                 If deviceKey IsNot Nothing Then
                                     Try
