@@ -65,10 +65,9 @@ Public Class iPortLAN
                                                 ' The prefix is 13 characters, so "iPort/LAN SN
                                                 ' 12345" becomes "12345". Substring assumes the
                                                 ' prefix sits at the start of the name.
-                                                Dim sn As String = "iPort/LAN SN "
-                                                If (strSerialNumber.Contains(sn)) Then
-                                                    Dim start As Integer = sn.Length
-                                                    strSerialNumber = strSerialNumber.Substring(start)
+                                                Dim prefix As String = "iPort/LAN SN "
+                                                If (strSerialNumber.Contains(prefix)) Then
+                                                    strSerialNumber = strSerialNumber.Substring(prefix.Length)
                                                 End If
                                                 sk1 = "SYSTEM\CurrentControlSet\Enum\DGRPPORT\" + strSKN + "\" + strSKN2 + "\Device Parameters"
                                                 rk = Registry.LocalMachine.OpenSubKey(sk1, False)
