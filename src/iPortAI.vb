@@ -883,14 +883,14 @@ Imports System.Timers
                         "]Response: """ & cvResponseStr & """", _
                         Thread.CurrentThread.ManagedThreadId)
 
-                    Dim Idx As UInteger
+                    Dim Idx As Integer
                     Dim Identifier As String
 
                     '* Get response type information.
                     cvResponseCode = 0
                     Identifier = cvResponseStr.Substring(0, 4)
-                    For Idx = 0 To CType(Identifier.Length - 1, UInteger)
-                        cvResponseCode = cvResponseCode * 256 + Asc(Identifier.Chars(CType(Idx, Integer)))
+                    For Idx = 0 To Identifier.Length - 1
+                        cvResponseCode = cvResponseCode * 256 + Asc(Identifier.Chars(Idx))
                     Next
 
                     ' Notify Base Class(es) of response and invoke event handler.
