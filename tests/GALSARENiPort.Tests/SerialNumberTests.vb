@@ -1,4 +1,4 @@
-' Job J16: the serial number lookups, against the adapter stand-in and the registry stand-in in
+' The serial number lookups, against the adapter stand-in and the registry stand-in in
 ' stubs/Registry, each test writing its own entries.
 Imports System.IO
 Imports GALSAREN.iPort
@@ -38,7 +38,7 @@ Public Class SerialNumberTests
     End Function
 
     <Fact>
-    Public Sub J16_Each_class_finds_the_serial_number_under_its_own_key()
+    Public Sub Each_class_finds_the_serial_number_under_its_own_key()
         Assert.Equal("USB0204A", SerialOf(Of iPortUSB)(204, Sub(port) WriteUsb("0204", "USB0204A", port, True)))
         Assert.Equal("STK0207B", SerialOf(Of i2cStick)(207, Sub(port) WriteUsb("0207", "STK0207B", port, False)))
         Assert.Equal("USB0208C", SerialOf(Of iPortUSB2)(204, Sub(port) WriteUsb("0208", "USB0208C", port, True)))

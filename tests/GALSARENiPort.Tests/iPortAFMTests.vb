@@ -1,4 +1,4 @@
-' Jobs J12-J15 of iPortAFM (i2cStick for adapter type 207) against the adapter stand-in.
+' The jobs that iPortAFM adds (i2cStick for adapter type 207), against the adapter stand-in.
 Imports GALSAREN.iPort
 Imports Xunit
 Imports Signal = GALSAREN.iPort.iPortAFM.IntSignalValue
@@ -16,7 +16,7 @@ Public Class iPortAFMTests
     End Function
 
     <Fact>
-    Public Sub J12_Enhanced_open_sets_up_the_adapter_by_its_type()
+    Public Sub Enhanced_open_sets_up_the_adapter_by_its_type()
         Using bench = Opened(Of iPortAFM)(203, "/N0")
             Assert.Equal({"//", "/I6E", "/G0", "/B1", "/K2", "/U10000", "/NR", "/N", "/V", "/O", "/N0"}, bench.Sent())
             Assert.Equal("02.07", bench.Port.FirmwareVersion)
@@ -36,7 +36,7 @@ Public Class iPortAFMTests
     End Sub
 
     <Fact>
-    Public Sub J13_Enhanced_close_releases_the_INT_line_first()
+    Public Sub Enhanced_close_releases_the_INT_line_first()
         Using bench = Opened(Of iPortAFM)(203, "/N0")
             bench.Port.Close(2, 2000)
             bench.WaitFor("CloseComplete")
@@ -46,7 +46,7 @@ Public Class iPortAFMTests
     End Sub
 
     <Fact>
-    Public Sub J14_Bus_clock_and_time_out_go_to_the_adapter()
+    Public Sub Bus_clock_and_time_out_go_to_the_adapter()
         Using bench = Opened(Of iPortAFM)(204, "/N0")
             bench.Port.ClockRate = iPortAFM.ClockRateValue.C400
             bench.Port.I2CBusTimeOut = 250
@@ -59,7 +59,7 @@ Public Class iPortAFMTests
     End Sub
 
     <Fact>
-    Public Sub J15_INT_line_is_driven_queried_and_monitored()
+    Public Sub INT_line_is_driven_queried_and_monitored()
         Using bench = Opened(Of iPortAFM)(203, "/N0")
             bench.Port.IntSignalState = Signal.Assert
             Assert.Equal(Signal.Assert, bench.Port.IntSignalState)

@@ -1,4 +1,4 @@
-' Jobs J1-J11 of the iPortAI base class, each through the library against the adapter stand-in.
+' The iPortAI base class's jobs, each through the library against the adapter stand-in.
 Imports System.IO
 Imports GALSAREN.iPort
 Imports Xunit
@@ -20,7 +20,7 @@ Public Class iPortAITests
     End Function
 
     <Fact>
-    Public Sub J1_Open_identifies_the_adapter_and_sets_it_up()
+    Public Sub Open_identifies_the_adapter_and_sets_it_up()
         Using bench = Opened()
             Assert.Equal(Codes.OpenComplete, bench.WaitFor("AdapterEvent"))
             Assert.Equal({"", "", "", "//", "/I6E", "/G0", "/O"}, bench.Adapter.Commands)
@@ -32,7 +32,7 @@ Public Class iPortAITests
     End Sub
 
     <Fact>
-    Public Sub J2_Close_releases_the_port_and_a_second_Close_throws()
+    Public Sub Close_releases_the_port_and_a_second_Close_throws()
         Using bench = Opened()
             bench.Port.Close(2, 2000)
             Assert.Equal(Codes.CloseComplete, bench.WaitFor("CloseComplete"))
@@ -45,7 +45,7 @@ Public Class iPortAITests
     End Sub
 
     <Fact>
-    Public Sub J3_MasterTx_writes_with_and_without_stop()
+    Public Sub MasterTx_writes_with_and_without_stop()
         Using bench = Opened()
             bench.Port.MasterTx(2, Slave, {&H1, &HAB}, 2, True, 2000)
             Assert.Equal(Codes.MTxComplete, bench.WaitFor("MTxComplete"))
@@ -56,7 +56,7 @@ Public Class iPortAITests
     End Sub
 
     <Fact>
-    Public Sub J4_MasterRx_reads_the_slave_back()
+    Public Sub MasterRx_reads_the_slave_back()
         Using bench = Opened()
             bench.Port.MasterTx(2, Slave, {&H12, &H34}, 2, True, 2000)
             bench.WaitFor("MTxComplete")
@@ -71,7 +71,7 @@ Public Class iPortAITests
     End Sub
 
     <Fact>
-    Public Sub J5_MasterTxRx_writes_then_reads_on_the_transmit_answer()
+    Public Sub MasterTxRx_writes_then_reads_on_the_transmit_answer()
         Using bench = Opened()
             bench.Port.MasterTxRx(2, Slave, {&H10}, 1, 2, True, 2000)
             Assert.Equal(Codes.MTxRxComplete, bench.WaitFor("MTxRxComplete"))
@@ -82,7 +82,7 @@ Public Class iPortAITests
     End Sub
 
     <Fact>
-    Public Sub J6_Slave_receive_decodes_hex_and_plain_characters()
+    Public Sub Slave_receive_decodes_hex_and_plain_characters()
         Using bench = Opened()
             Dim data(3) As Byte
             bench.Adapter.Send("/SRC~01AB")
@@ -105,7 +105,7 @@ Public Class iPortAITests
     End Sub
 
     <Fact>
-    Public Sub J7_SlaveTx_answers_a_transmit_request()
+    Public Sub SlaveTx_answers_a_transmit_request()
         Using bench = Opened()
             bench.Adapter.Send("/STR")
             Assert.Equal(Codes.SlaveTxRequest, bench.WaitFor("STxRequest"))
@@ -118,7 +118,7 @@ Public Class iPortAITests
     End Sub
 
     <Fact>
-    Public Sub J8_Adapter_conditions_raise_their_events_and_end_the_operation()
+    Public Sub Adapter_conditions_raise_their_events_and_end_the_operation()
         Using bench = Opened()
             bench.Port.MasterTx(2, &HB0S, {&H1}, 1, True, 2000)
             Assert.Equal(Codes.NoSlaveAck, bench.WaitFor("SlaveNotAcknowledging"))
@@ -137,7 +137,7 @@ Public Class iPortAITests
     End Sub
 
     <Fact>
-    Public Sub J9_An_unanswered_open_times_out_and_closes_the_port()
+    Public Sub An_unanswered_open_times_out_and_closes_the_port()
         Using bench As New Bench(Of iPortAI)(0)
             bench.Port.Open(1, bench.PortName, 300)
             Assert.Equal(Codes.NoResponse, bench.WaitFor("TimedOut"))
@@ -149,7 +149,7 @@ Public Class iPortAITests
     End Sub
 
     <Fact>
-    Public Sub J10_Address_and_general_call_go_to_the_adapter_at_open_and_while_open()
+    Public Sub Address_and_general_call_go_to_the_adapter_at_open_and_while_open()
         Using bench As New Bench(Of iPortAI)(202)
             bench.Port.MyAddress = &H22S
             bench.Port.GeneralCallEnable = True
@@ -165,7 +165,7 @@ Public Class iPortAITests
     End Sub
 
     <Fact>
-    Public Sub J11_DebugMode_traces_commands_responses_and_threads()
+    Public Sub DebugMode_traces_commands_responses_and_threads()
         Dim console As TextWriter = System.Console.Out
         Dim trace As New StringWriter()
         System.Console.SetOut(TextWriter.Synchronized(trace))
