@@ -574,7 +574,7 @@ Imports Microsoft.Win32
                     ' completion flag is set. OpenPartII therefore sees the flag only once the
                     ' port already runs at the adapter's new rate.
                     cvResponseTimer.Stop()
-                    cvSerialPort.BaudRate = 19200
+                    cvSerialPort.BaudRate = BaudRateValue.B19200
                     Try
                         Threading.Monitor.Enter(cvSerialPort)   ' Gain thread synchronization lock...
                         cvBaudChangeComplete = True
@@ -584,7 +584,7 @@ Imports Microsoft.Win32
                 ' Baud Rate Changed 57600
                 Case &H2F424331&
                     cvResponseTimer.Stop()
-                    cvSerialPort.BaudRate = 57600
+                    cvSerialPort.BaudRate = BaudRateValue.B57600
                     Try
                         Threading.Monitor.Enter(cvSerialPort)   ' Gain thread synchronization lock...
                         cvBaudChangeComplete = True
@@ -594,7 +594,7 @@ Imports Microsoft.Win32
                 ' Baud Rate Changed 115200
                 Case &H2F424332&
                     cvResponseTimer.Stop()
-                    cvSerialPort.BaudRate = 115200
+                    cvSerialPort.BaudRate = BaudRateValue.B115200
                     Try
                         Threading.Monitor.Enter(cvSerialPort)   ' Gain thread synchronization lock...
                         cvBaudChangeComplete = True
